@@ -428,6 +428,13 @@ EndSubroutine:
 
     End Sub
 
+    ''' <summary>
+    ''' Tells the engine's console that the current job's result is stored.
+    ''' </summary>
+    Private Sub Notify()
+        System.Console.WriteLine("Job " & strExpID & ": result stored")
+    End Sub
+
 
     'This subroutine parses the results from the experiment 
     'and convert everything to dB
@@ -645,11 +652,11 @@ EndSubroutine:
         Dim strQuery As String
         Dim objThisPieceOfEssTeeEll As System.Data.SqlClient.SqlCommand
         strQuery = "SELECT dbo.rpm_GetDefaultLabName();"
-        objThisPieceOfEssTeeEll = New System.Data.SqlClient.SqlCommand(strQuery, conWebLabLS)
+        objThisPieceOfEssTeeEll = New System.Data.SqlClient.SqlCommand(strQuery, conLabConfig)
         Dim strLabName As String = objThisPieceOfEssTeeEll.ExecuteScalar()
 
         strQuery = "SELECT dbo.rpm_GetLabURL(@LabName);"
-        objThisPieceOfEssTeeEll = New System.Data.SqlClient.SqlCommand(strQuery, conWebLabLS)
+        objThisPieceOfEssTeeEll = New System.Data.SqlClient.SqlCommand(strQuery, conLabConfig)
         objThisPieceOfEssTeeEll.Parameters.Add("@LabName", strLabName)
         Dim strExperimentRoutineURL As String = objThisPieceOfEssTeeEll.ExecuteScalar
 

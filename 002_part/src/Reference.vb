@@ -206,3 +206,65 @@ Public Class AuthHeader
     
     Public passKey As String
 End Class
+
+<System.Xml.Serialization.XmlTypeAttribute([Namespace]:="http://ilab.example"),  _
+ System.Xml.Serialization.XmlRootAttribute([Namespace]:="http://ilab.example", IsNullable:=False)>  _
+Public Class LabStatus
+    
+    Public online As Boolean
+    
+    Public labStatusMessage As String
+End Class
+
+<System.Xml.Serialization.XmlTypeAttribute([Namespace]:="http://ilab.example"),  _
+ System.Xml.Serialization.XmlRootAttribute([Namespace]:="http://ilab.example", IsNullable:=False)>  _
+Public Class WaitEstimate
+    
+    Public effectiveQueueLength As Integer
+    
+    ''' <summary>
+    ''' Estimated wait in seconds.
+    ''' </summary>
+    Public estWait As Double
+End Class
+
+<System.Xml.Serialization.XmlTypeAttribute([Namespace]:="http://ilab.example"),  _
+ System.Xml.Serialization.XmlRootAttribute([Namespace]:="http://ilab.example", IsNullable:=False)>  _
+Public Class ValidationReport
+    
+    Public accepted As Boolean
+    
+    Public errorMessage As String
+End Class
+
+<System.Xml.Serialization.XmlTypeAttribute([Namespace]:="http://ilab.example"),  _
+ System.Xml.Serialization.XmlRootAttribute([Namespace]:="http://ilab.example", IsNullable:=False)>  _
+Public Class SubmissionReport
+    
+    Public experimentID As Integer
+    
+    Public vReport As ValidationReport
+    
+    Public wait As WaitEstimate
+End Class
+
+<System.Xml.Serialization.XmlTypeAttribute([Namespace]:="http://ilab.example"),  _
+ System.Xml.Serialization.XmlRootAttribute([Namespace]:="http://ilab.example", IsNullable:=False)>  _
+Public Class LabExperimentStatus
+    
+    ''' <summary>
+    ''' 1 waiting, 2 running, 3 done, 4 done with an error, 5 cancelled; 0 for an unknown experiment.
+    ''' </summary>
+    Public statusCode As Integer
+End Class
+
+<System.Xml.Serialization.XmlTypeAttribute([Namespace]:="http://ilab.example"),  _
+ System.Xml.Serialization.XmlRootAttribute([Namespace]:="http://ilab.example", IsNullable:=False)>  _
+Public Class ResultReport
+    
+    Public statusCode As Integer
+    
+    Public experimentResults As String
+    
+    Public errorMessage As String
+End Class
