@@ -2,7 +2,8 @@ Option Strict Off
 Option Explicit On
 
 ' Calls each method of LabServerAPI once against the lab server at the URL given on the command line,
-' as broker "ServiceBroker" of group "Students", and prints what comes back.
+' as broker "ServiceBroker" of group "Students", and prints what comes back; while the lab is online,
+' GetExperimentStatus is asked again until the submitted job is done.
 Module Example
     Sub Main(ByVal args() As String)
         Dim lab As New LabServerAPI
@@ -23,7 +24,14 @@ Module Example
         Console.WriteLine("Submit (Begin/End): experiment " & submission.experimentID & " accepted=" & submission.vReport.accepted & ", queue " & submission.wait.effectiveQueueLength & ", wait " & submission.wait.estWait & " s")
         Dim wait As WaitEstimate = lab.GetEffectiveQueueLength("Students", 0)
         Console.WriteLine("GetEffectiveQueueLength: " & wait.effectiveQueueLength & ", wait " & wait.estWait & " s")
-        Console.WriteLine("GetExperimentStatus: " & lab.GetExperimentStatus(experimentID).statusCode)
+        ' While the lab is online, waits for the engine to finish the job (status 3 or 4), 30 s at most.
+        Dim statusCode As Integer = lab.GetExperimentStatus(experimentID).statusCode
+        For second As Integer = 1 To 30
+            If Not status.online Or statusCode >= 3 Then Exit For
+            System.Threading.Thread.Sleep(1000)
+            statusCode = lab.GetExperimentStatus(experimentID).statusCode
+        Next
+        Console.WriteLine("GetExperimentStatus: " & statusCode)
         Dim result As ResultReport = lab.RetrieveResult(experimentID)
         Console.WriteLine("RetrieveResult: status " & result.statusCode & " " & result.errorMessage & vbCrLf & result.experimentResults)
         Console.WriteLine("Cancel: " & lab.Cancel(experimentID))
