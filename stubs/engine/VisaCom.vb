@@ -56,7 +56,7 @@ Namespace Global.AgilentRMLib
 
     Public Class SRMCls
         ' The one resource this stand-in has: the analyzer at GPIB address 17.
-        Public Const ANALYZER_NAME As String = "GPIB0::17::INSTR"
+        Private Const ANALYZER_NAME As String = "GPIB0::17::INSTR"
 
         Public Function Open(ByVal resourceName As String, Optional ByVal mode As Integer = 0, Optional ByVal openTimeout As Integer = 2000, Optional ByVal optionString As String = "") As VisaComLib.IMessage
             If resourceName <> ANALYZER_NAME Then
@@ -66,7 +66,7 @@ Namespace Global.AgilentRMLib
         End Function
     End Class
 
-    Public Class AnalyzerSession
+    Friend Class AnalyzerSession
         Implements VisaComLib.IMessage
 
         Private Const CORNER_HZ As Double = 1000
