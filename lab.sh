@@ -46,6 +46,7 @@ case "${1:-}" in
         build stubs/LabServer/LabServer.vbproj
         exec mono stubs/LabServer/bin/Debug/net48/LabServer.exe "${2:-8081}" ;;
     example)
+        prepare
         build 002_part/example/Example.vbproj
         exec mono 002_part/example/bin/Debug/net48/Example.exe "${2:-http://127.0.0.1:8081/}" ;;
     *)
