@@ -5,7 +5,7 @@ Imports Xunit
 
 Public Class EngineTests
     Public Sub New()
-        Lab.Sql("DELETE FROM JobQueue; UPDATE LSSystemConfig SET exp_eng_is_active = false")
+        Lab.Sql("DELETE FROM JobQueue; UPDATE LSSystemConfig SET exp_eng_is_active = false, VISA_Name = 'GPIB0::17::INSTR'")
     End Sub
 
     <Fact>
@@ -16,6 +16,9 @@ Public Class EngineTests
             Lab.Queue(1, Lab.Spec(100, 10000, 200))
             Lab.Queue(2, "<experimentSpecification>")
             Assert.True(window.WaitFor("Job 2 completed"))
+            Lab.Sql("UPDATE LSSystemConfig SET VISA_Name = 'GPIB0::18::INSTR'")
+            Lab.Queue(5, Lab.Spec(100, 10000, 200))
+            Assert.True(window.WaitFor("Job 5 completed"))
             Assert.Matches("(?s)Job Loaded: ID=1 .*Job 1: result stored.*Job Loaded: ID=2 ", window.Text)
         End Using
         Assert.False(Lab.Sql("SELECT exp_eng_is_active FROM LSSystemConfig"))
@@ -24,6 +27,7 @@ Public Class EngineTests
         Assert.Contains("<input name=""start frequency"" units=""HZ"">", Lab.Sql("SELECT labConfiguration FROM JobQueue WHERE expID = 1"))
         Assert.Equal(1, Lab.Sql("SELECT errorBit FROM JobQueue WHERE expID = 2"))
         Assert.StartsWith("expEngine.runExperimentRoutine failed: experiment specification is not well-formed", Lab.Sql("SELECT errorMsg FROM JobQueue WHERE expID = 2"))
+        Assert.Equal(1, Lab.Sql("SELECT errorBit FROM JobQueue WHERE expID = 5"))
     End Sub
 
     <Fact>

@@ -58,11 +58,13 @@ EndSubroutine:
         CreateResource()
         Debug.WriteLine("System vars loaded: HP3562A=" & HP3562A_GPIBBusAddr & ", ExpEng is active? " & expEngIsActive)
 
-        ' A routine failure surfaces as an exception here. Nothing is written to the job queue on
-        ' this path.
-        runLocalExperiment(strXMLExpSpec, expRoutineURI, strXMLExpResult)
-
-        conWebLabLS.Close()
+        ' A routine failure surfaces as an exception here, after the connection is closed. Nothing
+        ' is written to the job queue on this path.
+        Try
+            runLocalExperiment(strXMLExpSpec, expRoutineURI, strXMLExpResult)
+        Finally
+            conWebLabLS.Close()
+        End Try
 
     End Sub
 
@@ -306,7 +308,7 @@ EndSubroutine:
 
     ''' <summary>
     ''' Runs one loaded job and records it through qm_FinishJob with errorBit 1 on routine failure
-    ''' or 0 on success.
+    ''' or an unreadable reply, or 0 on success.
     ''' </summary>
     Private Sub runExperiment(ByRef strExpSpec As String)
 
@@ -338,7 +340,12 @@ EndSubroutine:
 
 
         'parse results and save to database, FinishJob w/o Error
-        parseResults(expRoutineResult)
+        Try
+            parseResults(expRoutineResult)
+        Catch ex As Exception
+            jobError("parseResults failed: " & ex.Message)
+            Exit Sub
+        End Try
 
         'Formatting the result string
         Dim strXMLResult As String
@@ -629,9 +636,9 @@ EndSubroutine:
         Debug.WriteLine("Job Error: " & strErrMsg)
 
         Try
-            ' Late-bound call. Any exception, including a missing member, is swallowed, so
+            ' Any exception, for example from a session that never opened, is swallowed, so
             ' jobError never fails on the close.
-            CObj(HP3562A).close_session()
+            HP3562A_session.Close()
             Debug.WriteLine("HP3562A already initialized")
 
         Catch
@@ -793,6 +800,7 @@ EndSubroutine:
         GetLabConfig = headerString
 
 EndSub:
+        xmlReader.Close()
 
     End Function
 

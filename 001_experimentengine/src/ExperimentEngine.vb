@@ -89,9 +89,11 @@ Public Class ExperimentEngine
             Return strResult
         End If
 
-        ' Any exception restarts the whole routine from the reset step. The loop ends only after
-        ' data is read or resetSession reports a failure.
+        ' Any exception restarts the whole routine from the reset step. The loop ends after data is
+        ' read, after resetSession reports a failure, or after the third exception, whose message is
+        ' then returned.
         Dim keepTrying As Boolean = True
+        Dim attempts As Integer = 0
         While (keepTrying = True)
             Try
                 strResult = resetSession()
@@ -116,7 +118,9 @@ Public Class ExperimentEngine
                     Console.WriteLine("An unknown error occurred '{0}'", ue)
                 End Try
 
-                keepTrying = True
+                attempts += 1
+                keepTrying = attempts < 3
+                strResult = exTimeout.Message
             End Try
         End While
 

@@ -10,6 +10,7 @@ Public Class ExperimentEngineGUI
     End Sub
 
     Private uiTextWriter As IO.TextWriter
+    Private uiText As IO.StringWriter
     Dim closeRequested As Boolean = False
 
     ''' <summary>
@@ -20,8 +21,10 @@ Public Class ExperimentEngineGUI
 
     Private Sub btnRun_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnRun.Click
         btnRun.Enabled = False
-        ' The writer is created before either thread starts because both threads use it.
-        uiTextWriter = New IO.StringWriter
+        ' The writer is created before either thread starts because both threads use it. Each of its
+        ' writes holds its own lock, which the UI thread takes to read the text.
+        uiText = New IO.StringWriter
+        uiTextWriter = IO.TextWriter.Synchronized(uiText)
         experimentThread.Start()
         updateUIThread.Start()
     End Sub
@@ -29,7 +32,12 @@ Public Class ExperimentEngineGUI
     Private Sub UpdateUIProcedure()
         ' Never ends on its own. It stops only through the Abort in the Closing handler.
         While True
-            txtOut.Text = uiTextWriter.ToString
+            ' The text box is set on the UI thread.
+            txtOut.Invoke(New MethodInvoker(Sub()
+                                                SyncLock uiTextWriter
+                                                    txtOut.Text = uiText.ToString
+                                                End SyncLock
+                                            End Sub))
             System.Threading.Thread.Sleep(1000)
         End While
     End Sub
