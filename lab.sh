@@ -21,8 +21,8 @@ prepare() {
     if [ "${1:-}" = fresh ]; then dropdb --force --if-exists WebLabServicesLS; fi
     if ! psql -d WebLabServicesLS -c '' 2>/dev/null; then
         createdb WebLabServicesLS
-        psql -q -v ON_ERROR_STOP=1 -d WebLabServicesLS -v routine_url="$PWD/001_experimentengine/lab/FrequencyResponse.xml" \
-            -f 001_experimentengine/lab/WebLabServicesLS.sql
+        psql -q -v ON_ERROR_STOP=1 -d WebLabServicesLS -v routine_url="$PWD/experiment_engine/lab/FrequencyResponse.xml" \
+            -f experiment_engine/lab/WebLabServicesLS.sql
     fi
 }
 
@@ -34,12 +34,12 @@ case "${1:-}" in
     test)
         prepare fresh
         build tests/Tests.vbproj
-        build 002_part/example/Example.vbproj
+        build LabServerAPI/example/Example.vbproj
         xvfb-run -a mono ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net472/xunit.console.exe tests/bin/Debug/net48/Tests.dll ;;
     start)
         prepare
-        build 001_experimentengine/src/experimentengine.vbproj
-        engine=001_experimentengine/src/bin/Debug/net48/experimentengine.exe
+        build experiment_engine/src/experimentengine.vbproj
+        engine=experiment_engine/src/bin/Debug/net48/experimentengine.exe
         if [ -n "${DISPLAY:-}" ]; then exec mono $engine; else exec xvfb-run -a mono $engine; fi ;;
     server)
         prepare
@@ -47,8 +47,8 @@ case "${1:-}" in
         exec mono stubs/LabServer/bin/Debug/net48/LabServer.exe "${2:-8081}" ;;
     example)
         prepare
-        build 002_part/example/Example.vbproj
-        exec mono 002_part/example/bin/Debug/net48/Example.exe "${2:-http://127.0.0.1:8081/}" ;;
+        build LabServerAPI/example/Example.vbproj
+        exec mono LabServerAPI/example/bin/Debug/net48/Example.exe "${2:-http://127.0.0.1:8081/}" ;;
     *)
         echo "usage: bash lab.sh test | start | server [PORT] | example [URL]" >&2
         exit 2 ;;
