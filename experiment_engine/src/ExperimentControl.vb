@@ -450,7 +450,7 @@ EndSubroutine:
         Dim strResultArray() As String
         Dim numSamplesPerSweep As Integer       'convert integer string into integer
         Dim index As Integer                    'for iterators
-        Dim sampleMultiplier As Integer         'number of data points must be accounted for
+        Dim sampleCountIndex As Integer         'field that holds the number of data points
         Dim point As Integer                    'X coordinates 
         Dim endOfSamples As Integer             'location of string when samples end
         Dim beginningOfSamples As Integer       'location of string when samples begin
@@ -464,7 +464,7 @@ EndSubroutine:
         Dim phase_val As Double
         Dim resolution As Double
         Dim numPointsPerSwp As Integer
-        sampleMultiplier = 3
+        sampleCountIndex = 3
         endOfSamples = 66
         beginningOfSamples = 56
         point_val = 0               'default value
@@ -475,8 +475,8 @@ EndSubroutine:
 
         ' The reply is split on CR only; each field is read by its fixed position.
         strResultArray = strResult.Split(ControlChars.Cr)
-        ' Field 3 holds the sample count per sweep. sampleMultiplier is used only as this index.
-        numSamplesPerSweep = CInt(strResultArray(sampleMultiplier))
+        ' Field 3 holds the sample count per sweep.
+        numSamplesPerSweep = CInt(strResultArray(sampleCountIndex))
         expEngine.expResult.dataPoints = numSamplesPerSweep
         expEngine.expResult.frequency = New System.Collections.ArrayList(numSamplesPerSweep)
         expEngine.expResult.magnitude = New System.Collections.ArrayList(numSamplesPerSweep)
@@ -484,13 +484,13 @@ EndSubroutine:
 
         ' set the resolution according to the measurement mode
         Select Case expEngine.expResult.measurementMode
-            ' Only Swept (2) sets resolution = (N - 1) / frequencySpan. Example: N = 401 and span
+            ' Only Swept sets resolution = (N - 1) / frequencySpan. Example: N = 401 and span
             ' 4 give resolution 100.
-            Case 0
+            Case ExperimentEngine.ExperimentResult.MEASMODE_LINEAR
                 ' FFT
-            Case 1
+            Case ExperimentEngine.ExperimentResult.MEASMODE_LOG
                 ' Band
-            Case 2
+            Case ExperimentEngine.ExperimentResult.MEASMODE_SWEPTSINE
                 ' Swept
                 resolution = (numSamplesPerSweep - 1) / expEngine.expResult.frequencySpan
         End Select
@@ -514,11 +514,11 @@ EndSubroutine:
             expEngine.expResult.phase.Add(phase_val)
 
             Select Case expEngine.expResult.measurementMode
-                Case 0
+                Case ExperimentEngine.ExperimentResult.MEASMODE_LINEAR
                     ' FFT
-                Case 1
+                Case ExperimentEngine.ExperimentResult.MEASMODE_LOG
                     ' Band
-                Case 2
+                Case ExperimentEngine.ExperimentResult.MEASMODE_SWEPTSINE
                     ' Swept
                     point_val = expEngine.expResult.startFrequency * 10 ^ (index / resolution)
             End Select
